@@ -1,0 +1,7 @@
+''' <summary>
+''' Holds no members, so instances carry no state.
+''' </summary>
+Public Class DispInfo
+
+
+End Class

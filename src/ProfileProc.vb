@@ -1,0 +1,43 @@
+Imports Microsoft.Win32
+Imports Microsoft.VisualBasic
+Public Class ProfileProc
+	Public Sub execJProfiler()
+        Dim command, param As String
+        Dim home, prog, fnoparam As String
+
+        Try
+            home = getSeagull_home()
+            prog = getSeagull_prog()
+
+            ' Len returns 0 for Nothing, so a missing registry value also counts as not installed.
+            If (Len(home) = 0 Or Len(prog) = 0) Then
+                MsgBox("暗号化システムがインストールされていません。インストールを行ってください")
+                Exit Sub
+            End If
+            Dim wrkstr As String
+            wrkstr = Dir(prog, vbDirectory)
+            If (Len(wrkstr) = 0) Then
+                MsgBox("暗号化システムディレクトリが存在しません。")
+                Exit Sub
+            End If
+            ' A trailing backslash is needed so that "bin\..." is appended as a subdirectory.
+            If (Right(prog, 1) <> "\") Then
+                prog = prog + "\"
+            End If
+            fnoparam = prog
+            If (Right(home, 1) = "\") Then
+                home = home + "\"
+            End If
+            ' Passes the program folder, the home folder and excel_mode as three separate
+            ' arguments.
+            param = """" & prog & """ """ & home & """ " & excel_mode
+            command = """" & prog & "bin\jprofilermate.bat"" " + param
+
+            ' With Wait set to True, this call blocks until the batch process exits.
+            Shell(command, vbMinimizedFocus, True)
+
+        Catch ex As Exception
+            MsgBox("プロファイル処理でエラーが発生しました==>" & ex.Message)
+        End Try
+    End Sub
+End Class
