@@ -102,3 +102,29 @@ Public Class MsgRecorder
         timer.Dispose()
     End Sub
 End Class
+
+Public Module Answers
+    ''' <summary>What the encryption system's dialogs would be answered (Nothing: cancelled).</summary>
+    Public Sub SetAnswers(Optional ByVal user As String = Nothing, Optional ByVal password As String = Nothing, _
+                          Optional ByVal group As String = Nothing, Optional ByVal mode As String = Nothing)
+        Environment.SetEnvironmentVariable("SEAGULL_USER", user)
+        Environment.SetEnvironmentVariable("SEAGULL_PASSWORD", password)
+        Environment.SetEnvironmentVariable("SEAGULL_GROUP", group)
+        Environment.SetEnvironmentVariable("SEAGULL_MODE", mode)
+    End Sub
+End Module
+
+Public Module Settings
+    ''' <summary>Runs action with one of the encryption system's registry values changed (Nothing: removed).</summary>
+    Public Sub WithSeagullSetting(ByVal name As String, ByVal value As String, ByVal action As Action)
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\B-Priberex")
+            Dim old As Object = k.GetValue(name)
+            If value Is Nothing Then k.DeleteValue(name, False) Else k.SetValue(name, value)
+            Try
+                action()
+            Finally
+                k.SetValue(name, old)
+            End Try
+        End Using
+    End Sub
+End Module

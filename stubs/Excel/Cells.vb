@@ -28,10 +28,10 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Return Contains(o.R1, o.C1) AndAlso Contains(o.R2, o.C2)
         End Function
         Public Function Intersect(ByVal o As Rect, ByRef result As Rect) As Boolean
-            Dim r1 As Integer = Math.Max(R1, o.R1), r2 As Integer = Math.Min(R2, o.R2)
-            Dim c1 As Integer = Math.Max(C1, o.C1), c2 As Integer = Math.Min(C2, o.C2)
-            If r1 > r2 OrElse c1 > c2 Then Return False
-            result = New Rect(r1, c1, r2, c2)
+            Dim top As Integer = Math.Max(R1, o.R1), bottom As Integer = Math.Min(R2, o.R2)
+            Dim left As Integer = Math.Max(C1, o.C1), right As Integer = Math.Min(C2, o.C2)
+            If top > bottom OrElse left > right Then Return False
+            result = New Rect(top, left, bottom, right)
             Return True
         End Function
         Public Function Offset(ByVal dr As Integer, ByVal dc As Integer) As Rect

@@ -12,6 +12,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
     ''' <summary>One reference: an optional sheet, a cell, a range, whole columns or whole rows.</summary>
     Friend Class CellRef
         Public Sheet As String
+        ''' <summary>The sheet prefix as written (quoted or not), kept while Sheet is unchanged.</summary>
+        Public SheetText, OriginalSheet As String
         Public P1, P2 As RefPart
         Public Function ToRect() As Rect
             Dim last As RefPart = If(P2, P1)
@@ -95,7 +97,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Public Function FormatRef(ByVal ref As CellRef, ByVal style As XlReferenceStyle, ByVal baseR As Integer, ByVal baseC As Integer) As String
             If Not ref.Valid Then Return "#REF!"
-            Dim s As String = If(ref.Sheet Is Nothing, "", QuoteSheet(ref.Sheet) & "!") & FormatPart(ref.P1, style, baseR, baseC)
+            Dim prefix As String = If(ref.Sheet Is Nothing, "", If(ref.Sheet = ref.OriginalSheet, ref.SheetText, QuoteSheet(ref.Sheet)) & "!")
+            Dim s As String = prefix & FormatPart(ref.P1, style, baseR, baseC)
             If ref.P2 IsNot Nothing Then s &= ":" & FormatPart(ref.P2, style, baseR, baseC)
             Return s
         End Function
@@ -114,6 +117,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
                                                               Dim sh As String = m.Groups("sheet").Value
                                                               If sh.StartsWith("'") Then sh = sh.Substring(1, sh.Length - 2).Replace("''", "'")
                                                               ref.Sheet = sh
+                                                              ref.OriginalSheet = sh
+                                                              ref.SheetText = m.Groups("sheet").Value
                                                           End If
                                                           ref.P1 = ParsePart(m.Groups("p1").Value, style, baseR, baseC)
                                                           If m.Groups("p2").Success Then ref.P2 = ParsePart(m.Groups("p2").Value, style, baseR, baseC)
@@ -152,6 +157,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         ''' <summary>Formula text as it reads once copied by (dr, dc): relative parts move.</summary>
         Public Function ShiftRelative(ByVal formula As String, ByVal dr As Integer, ByVal dc As Integer) As String
+            If dr = 0 AndAlso dc = 0 Then Return formula
             Return MapRefs(formula, XlReferenceStyle.xlA1, 1, 1, Function(r)
                                                                      r.Shift(dr, dc, True)
                                                                      Return FormatRef(r, XlReferenceStyle.xlA1, 1, 1)

@@ -127,7 +127,7 @@ Module Program
     End Function
 
     Private Function Add(ByVal parent As XmlNode, ByVal name As String, Optional ByVal text As String = Nothing) As XmlElement
-        Dim el As XmlElement = parent.OwnerDocument.CreateElement("sgl", name, Garravo)
+        Dim el As XmlElement = If(TryCast(parent, XmlDocument), parent.OwnerDocument).CreateElement("sgl", name, Garravo)
         If parent.NodeType = XmlNodeType.Document Then el.SetAttribute("xmlns:sgl", Garravo)
         parent.AppendChild(el)
         If text IsNot Nothing Then el.InnerText = text
