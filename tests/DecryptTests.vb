@@ -1,0 +1,79 @@
+<Collection("Excel")>
+Public Class DecryptTests
+    Private ReadOnly app As Excel.Application
+    Private ReadOnly home As String
+
+    Public Sub New(ByVal fx As ExcelFixture)
+        app = fx.App
+        home = fx.Home
+        SetAnswers(user:="alice", password:="secret")
+        Click(app, "プロファイル")
+    End Sub
+
+    ''' <summary>B2:C3 and E5 encrypted with keys, G2:H3 with a password; C3 =A1*2, B6 =B2+C3 outside.</summary>
+    Private Function EncryptedSheet() As Excel.Worksheet
+        Dim ws As Excel.Worksheet = NewSheet(app)
+        ws.Range("B2").Value = "10"
+        ws.Range("C2").Value = "text"
+        ws.Range("B3").Value = 5
+        ws.Range("C3").Value = "=A1*2"
+        ws.Range("E5").Value = 7
+        ws.Range("B6").Value = "=B2+C3"
+        ws.Range("G2").Value = "pw"
+        ws.Range("H3").Value = 3
+        ws.Range("H3").Interior.ColorIndex = 6
+        ws.Range("B2:C3,E5").Select()
+        Assert.Empty(Click(app, "鍵暗号"))
+        ws.Range("G2:H3").Select()
+        Assert.Empty(Click(app, "パスワード暗号"))
+        Assert.Equal(3, app.Worksheets.Count)
+        Return ws
+    End Function
+
+    Private Sub AssertKeyCellsBack(ByVal ws As Excel.Worksheet)
+        Assert.Equal(10.0, ws.Range("B2").Value)
+        Assert.Equal("text", ws.Range("C2").Value)
+        Assert.Equal(5.0, ws.Range("B3").Value)
+        Assert.Equal("=A1*2", ws.Range("C3").Formula)
+        Assert.Equal(7.0, ws.Range("E5").Value)
+        Assert.Equal("=B2+C3", ws.Range("B6").Formula)
+        Assert.Equal(-4142, ws.Range("B2").Interior.ColorIndex)
+    End Sub
+
+    <Fact>
+    Public Sub J5_RestoreBringsBackValuesFormulasAndDeletesTheDataSheets()
+        Dim ws As Excel.Worksheet = EncryptedSheet()
+        Assert.Empty(Click(app, "復号（復元）"))
+        AssertKeyCellsBack(ws)
+        Assert.Equal("pw", ws.Range("G2").Value)
+        Assert.Equal(3.0, ws.Range("H3").Value)
+        Assert.Equal(6, ws.Range("H3").Interior.ColorIndex)
+        Assert.Equal(1, app.Worksheets.Count)
+        Assert.Empty(IO.Directory.GetFiles(IO.Path.Combine(home, "temp")))
+    End Sub
+
+    <Fact>
+    Public Sub RestoreWithoutThePasswordKeepsThatDataSheet()
+        Dim ws As Excel.Worksheet = EncryptedSheet()
+        SetAnswers(user:="alice")
+        Assert.Empty(Click(app, "復号（復元）"))
+        AssertKeyCellsBack(ws)
+        Assert.Equal("*", ws.Range("G2").Value)
+        Assert.Equal(2, app.Worksheets.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RestoreErrorPathsShowTheirMessages()
+        Dim ws As Excel.Worksheet = NewSheet(app)
+        Assert.Equal({"復号対象が存在しませんでした"}, Click(app, "復号（復元）"))
+        ws.Range("B2").Value = "10"
+        ws.Range("B2").Select()
+        SetAnswers(user:="alice", mode:="0")
+        Assert.Empty(Click(app, "鍵暗号"))
+        Assert.Equal(34, ws.Range("B2").Interior.ColorIndex)
+        Assert.Equal({"復号対象がない、もしくは処理が中止されました"}, Click(app, "復号（復元）"))
+        Assert.Equal("*", ws.Range("B2").Value)
+        ws.Protect()
+        Assert.Equal({"シートが保護されています。保護を解除してください。"}, Click(app, "復号（復元）"))
+    End Sub
+End Class
