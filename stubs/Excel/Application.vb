@@ -28,8 +28,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Me.New("11.0")
         End Sub
 
-        ''' <summary>An Excel of the given version; its registered add-ins load at once: the first
-        ''' Application of the process into this AppDomain, every later one into a new AppDomain.</summary>
+        ''' <summary>An Excel of the given version; its registered add-ins load at once (AddInRegistry.LoadAll).</summary>
         Public Sub New(ByVal version As String)
             versionText = version
             WorkbookList = New Workbooks(Me)

@@ -88,8 +88,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
             SetValue(name, "LoadBehavior", 3)
         End Sub
 
-        ''' <summary>Loads each add-in with LoadBehavior 3: here, or each in a new AppDomain.</summary>
-        Public Function LoadAll(ByVal app As Application, ByVal here As Boolean) As List(Of Microsoft.Office.Tools.AddIn)
+        ''' <summary>Loads each add-in with LoadBehavior 3. The first Application of the process loads
+        ''' the DLL itself; every later one (each real Excel is a process of its own) loads a copy of
+        ''' its bytes, so that the copy's Shared state (Globals.ThisAddIn is write-once) is its own.
+        ''' A copy rather than a new AppDomain: the add-in passes Type.Missing, which Mono can't
+        ''' carry across AppDomains.</summary>
+        Public Function LoadAll(ByVal app As Application, ByVal first As Boolean) As List(Of Microsoft.Office.Tools.AddIn)
             Dim result As New List(Of Microsoft.Office.Tools.AddIn)
             Dim names() As String
             Using k = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(KeyPath)
@@ -99,29 +103,21 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each name In names
                 If Value(name, "LoadBehavior") Is Nothing OrElse CInt(Value(name, "LoadBehavior")) <> 3 Then Continue For
                 Dim manifest As String = CStr(Value(name, "Manifest"))
-                Dim loader As AddInLoader
-                If here Then
-                    loader = New AddInLoader()
-                Else
-                    Dim domain As AppDomain = AppDomain.CreateDomain(name, Nothing, AppDomain.CurrentDomain.SetupInformation)
-                    loader = DirectCast(domain.CreateInstanceAndUnwrap(GetType(AddInLoader).Assembly.FullName, GetType(AddInLoader).FullName), AddInLoader)
-                End If
-                Dim addin As Microsoft.Office.Tools.AddIn = loader.Load(manifest, app)
+                Dim asm As Assembly = If(first, Assembly.LoadFrom(manifest), Assembly.Load(IO.File.ReadAllBytes(manifest)))
+                Dim addin As Microsoft.Office.Tools.AddIn = New AddInLoader().Load(asm, app)
                 If addin IsNot Nothing Then result.Add(addin)
             Next
             Return result
         End Function
     End Module
 
-    ''' <summary>Loads one add-in into the AppDomain it was made in, as the VSTO loader does.</summary>
-    Public Class AddInLoader
-        Inherits ExcelObject
+    ''' <summary>Makes and starts an add-in's startup object, as the VSTO loader does.</summary>
+    Friend Class AddInLoader
         Implements IRuntimeServiceProvider, IHostItemProvider
         Private app As Application
 
-        Public Function Load(ByVal manifest As String, ByVal host As Application) As Microsoft.Office.Tools.AddIn
+        Public Function Load(ByVal asm As Assembly, ByVal host As Application) As Microsoft.Office.Tools.AddIn
             app = host
-            Dim asm As Assembly = Assembly.LoadFrom(manifest)
             For Each t In asm.GetTypes()
                 If t.GetCustomAttributes(GetType(StartupObjectAttribute), False).Length = 0 OrElse Not GetType(IStartup).IsAssignableFrom(t) Then Continue For
                 Dim startup As IStartup = DirectCast(Activator.CreateInstance(t, New Object() {Me}), IStartup)
