@@ -1,28 +1,19 @@
 <Collection("Excel")>
 Public Class DecryptTests
-    Private ReadOnly app As Excel.Application
-    Private ReadOnly home As String
+    Inherits ExcelTest
 
     Public Sub New(ByVal fx As ExcelFixture)
-        app = fx.App
-        home = fx.Home
+        MyBase.New(fx)
         SetAnswers(user:="alice", password:="secret")
         Click(app, "プロファイル")
     End Sub
 
     ''' <summary>B2:C3 and E5 encrypted with keys, G2:H3 with a password; C3 =A1*2, B6 =B2+C3 outside.</summary>
     Private Function EncryptedSheet() As Excel.Worksheet
-        Dim ws As Excel.Worksheet = NewSheet(app)
-        ws.Range("B2").Value = "10"
-        ws.Range("C2").Value = "text"
-        ws.Range("B3").Value = 5
-        ws.Range("C3").Value = "=A1*2"
-        ws.Range("E5").Value = 7
-        ws.Range("B6").Value = "=B2+C3"
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         ws.Range("G2").Value = "pw"
         ws.Range("H3").Value = 3
         ws.Range("H3").Interior.ColorIndex = 6
-        ws.Range("B2:C3,E5").Select()
         Assert.Empty(Click(app, "鍵暗号"))
         ws.Range("G2:H3").Select()
         Assert.Empty(Click(app, "パスワード暗号"))

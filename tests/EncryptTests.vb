@@ -1,32 +1,16 @@
 <Collection("Excel")>
 Public Class EncryptTests
-    Private ReadOnly app As Excel.Application
-    Private ReadOnly home As String
+    Inherits ExcelTest
 
     Public Sub New(ByVal fx As ExcelFixture)
-        app = fx.App
-        home = fx.Home
+        MyBase.New(fx)
         SetAnswers(user:="alice")
         Click(app, "プロファイル")
     End Sub
 
-    ''' <summary>The J2 sheet: numbers, text and a formula naming a cell outside the selection,
-    ''' and a dependent formula outside; B2:C3 and E5 selected.</summary>
-    Private Function J2Sheet() As Excel.Worksheet
-        Dim ws As Excel.Worksheet = NewSheet(app)
-        ws.Range("B2").Value = "10"
-        ws.Range("C2").Value = "text"
-        ws.Range("B3").Value = 5
-        ws.Range("C3").Value = "=A1*2"
-        ws.Range("E5").Value = 7
-        ws.Range("B6").Value = "=B2+C3"
-        ws.Range("B2:C3,E5").Select()
-        Return ws
-    End Function
-
     <Fact>
     Public Sub J2_KeyEncryptionMakesADataSheetAndMarksTheCells()
-        Dim ws As Excel.Worksheet = J2Sheet()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         Assert.Empty(Click(app, "鍵暗号"))
         Dim data As Excel.Worksheet = DirectCast(app.Worksheets(app.Worksheets.Count), Excel.Worksheet)
         Assert.Equal("EncryptedData", data.Range("A1").Value)
@@ -52,7 +36,7 @@ Public Class EncryptTests
 
     <Fact>
     Public Sub J3_PasswordEncryptionUsesPbe()
-        Dim ws As Excel.Worksheet = J2Sheet()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         SetAnswers(user:="alice", password:="secret")
         Assert.Empty(Click(app, "パスワード暗号"))
         Dim data As Excel.Worksheet = DirectCast(app.Worksheets(app.Worksheets.Count), Excel.Worksheet)
@@ -63,7 +47,7 @@ Public Class EncryptTests
 
     <Fact>
     Public Sub WholeSheetSelectionEncryptsInSheetMode()
-        Dim ws As Excel.Worksheet = J2Sheet()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         ws.Cells.Select()
         Assert.Empty(Click(app, "鍵暗号"))
         Dim data As Excel.Worksheet = DirectCast(app.Worksheets(app.Worksheets.Count), Excel.Worksheet)
@@ -82,7 +66,7 @@ Public Class EncryptTests
 
     <Fact>
     Public Sub EncryptionErrorPathsLeaveTheWorkbookUnchanged()
-        Dim ws As Excel.Worksheet = J2Sheet()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         SetAnswers(user:="alice")
         AssertRefused(ws, "パスワード暗号", "暗号化処理が行われませんでした")
         WithSeagullSetting("SEAGULL_PROG_1_0", Nothing, Sub() AssertRefused(ws, "鍵暗号", "B-CellCryptがインストールされていません。インストールを行ってください"))

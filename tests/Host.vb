@@ -1,7 +1,5 @@
 ' Test helpers: the stand-in Excel loading the add-in from the registry as the start command does,
 ' a SEAGULL_HOME of the tests' own, menu clicks, and a recorder that reads and closes MsgBox dialogs.
-Imports System.Reflection
-Imports System.Windows.Forms
 
 ''' <summary>One Excel for all tests (the add-in's Globals are write-once per AppDomain).</summary>
 Public Class ExcelFixture
@@ -128,3 +126,30 @@ Public Module Settings
         End Using
     End Sub
 End Module
+
+Public Module Sheets
+    ''' <summary>A new sheet with numbers, text, C3 =A1*2 (naming a cell outside) and B6 =B2+C3
+    ''' outside; B2:C3 and E5 selected.</summary>
+    Public Function J2Sheet(ByVal app As Excel.Application) As Excel.Worksheet
+        Dim ws As Excel.Worksheet = NewSheet(app)
+        ws.Range("B2").Value = "10"
+        ws.Range("C2").Value = "text"
+        ws.Range("B3").Value = 5
+        ws.Range("C3").Value = "=A1*2"
+        ws.Range("E5").Value = 7
+        ws.Range("B6").Value = "=B2+C3"
+        ws.Range("B2:C3,E5").Select()
+        Return ws
+    End Function
+End Module
+
+''' <summary>A test class on the shared Excel and its SEAGULL_HOME.</summary>
+Public MustInherit Class ExcelTest
+    Protected ReadOnly app As Excel.Application
+    Protected ReadOnly home As String
+
+    Protected Sub New(ByVal fx As ExcelFixture)
+        app = fx.App
+        home = fx.Home
+    End Sub
+End Class

@@ -1,11 +1,9 @@
-Imports System.Windows.Forms
-
 <Collection("Excel")>
 Public Class LoadTests
-    Private ReadOnly app As Excel.Application
+    Inherits ExcelTest
 
     Public Sub New(ByVal fx As ExcelFixture)
-        app = fx.App
+        MyBase.New(fx)
     End Sub
 
     <Fact>

@@ -1,11 +1,9 @@
 <Collection("Excel")>
 Public Class ProfileGroupTests
-    Private ReadOnly app As Excel.Application
-    Private ReadOnly home As String
+    Inherits ExcelTest
 
     Public Sub New(ByVal fx As ExcelFixture)
-        app = fx.App
-        home = fx.Home
+        MyBase.New(fx)
     End Sub
 
     Private Function SheetWithValue() As Excel.Worksheet

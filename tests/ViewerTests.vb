@@ -1,11 +1,9 @@
 <Collection("Excel")>
 Public Class ViewerTests
-    Private ReadOnly app As Excel.Application
-    Private ReadOnly home As String
+    Inherits ExcelTest
 
     Public Sub New(ByVal fx As ExcelFixture)
-        app = fx.App
-        home = fx.Home
+        MyBase.New(fx)
         SetAnswers(user:="alice")
         Click(app, "プロファイル")
     End Sub
@@ -16,12 +14,7 @@ Public Class ViewerTests
     End Function
 
     Private Function EncryptedSheet() As Excel.Worksheet
-        Dim ws As Excel.Worksheet = NewSheet(app)
-        ws.Range("B2").Value = "10"
-        ws.Range("C2").Value = "text"
-        ws.Range("C3").Value = "=A1*2"
-        ws.Range("B6").Value = "=B2+C3"
-        ws.Range("B2:C3").Select()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
         Assert.Empty(Click(app, "鍵暗号"))
         Return ws
     End Function

@@ -1,6 +1,5 @@
 ' Stand-in for Excel 2003's Application: workbooks, events, keys, command bars, its window,
 ' and the loading of the add-ins registered for Excel.
-Imports System.Runtime.InteropServices
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

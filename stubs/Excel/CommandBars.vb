@@ -1,6 +1,5 @@
 ' Stand-in for the Office 2003 command bars of Excel: the built-in bars and controls the add-in
 ' looks for by Id, and the members it calls.
-Imports Microsoft.Office.Interop.Excel
 
 Namespace Global.Microsoft.Office.Core
 

@@ -1,14 +1,12 @@
 ' Stand-in for Excel 2003's window: the worksheet menu bar with its own File menu, Ctrl keys that
 ' obey OnKey, a formula bar, a grid of the active sheet and its sheet tabs.
-Imports System.Drawing
-Imports System.Windows.Forms
 
 Namespace Global.Microsoft.Office.Interop.Excel
 
     Friend Class ExcelWindow
         Inherits Form
         Private ReadOnly app As Application
-        Private ReadOnly menu As New MenuStrip()
+        Private ReadOnly menuBar As New MenuStrip()
         Private ReadOnly formulaBox As New TextBox()
         Private ReadOnly grid As New DataGridView()
         Private ReadOnly tabs As New ToolStrip()
@@ -41,8 +39,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Controls.Add(grid)
             Controls.Add(formulaBox)
             Controls.Add(tabs)
-            Controls.Add(menu)
-            MainMenuStrip = menu
+            Controls.Add(menuBar)
+            MainMenuStrip = menuBar
             AddHandler grid.CellValueNeeded, AddressOf CellValueNeeded
             AddHandler grid.CellValuePushed, AddressOf CellValuePushed
             AddHandler grid.CellFormatting, AddressOf CellFormatting
@@ -74,7 +72,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
 
         Private Sub BuildMenu()
-            menu.Items.Clear()
+            menuBar.Items.Clear()
             Dim file As New ToolStripMenuItem("ファイル(&F)")
             file.DropDownItems.Add("開く(&O)...", Nothing, Sub() OpenFile())
             file.DropDownItems.Add("上書き保存(&S)", Nothing, Sub() Command(Sub() app.ActiveWorkbook.Save()))
@@ -83,7 +81,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             For Each item As ToolStripItem In file.DropDownItems
                 item.Enabled = app.ActiveWorkbook IsNot Nothing OrElse item.Text.StartsWith("開く")
             Next
-            menu.Items.Add(file)
+            menuBar.Items.Add(file)
             For Each ctl As Microsoft.Office.Core.CommandBarControl In app.CommandBars.ActiveMenuBar.Controls
                 Dim item As New ToolStripMenuItem(ctl.Caption)
                 item.Enabled = ctl.Enabled
@@ -97,7 +95,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                     Dim target As Microsoft.Office.Core.CommandBarControl = ctl
                     AddHandler item.Click, Sub() Command(Sub() target.Execute())
                 End If
-                menu.Items.Add(item)
+                menuBar.Items.Add(item)
             Next
         End Sub
 

@@ -1,6 +1,5 @@
 ' Stand-in for Excel 2003: a small scanner of the references in formula text (A1 and R1C1),
 ' used for ConvertFormula, Copy, Cut, precedents and dependents. Formulas are not evaluated.
-Imports System.Text.RegularExpressions
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

@@ -1,6 +1,5 @@
 ' Stand-in for excel.exe: "/version V" (default 11.0), "/regaddin NAME DLL" (registers the add-in
 ' and exits), and workbook files to open. Runs until the Application quits.
-Imports Microsoft.Office.Interop.Excel
 
 Module Program
     Sub Main(ByVal args() As String)
@@ -20,7 +19,7 @@ Module Program
             i += 1
         Loop
         System.Windows.Forms.Application.EnableVisualStyles()
-        Dim app As New Application(version)
+        Dim app As New Microsoft.Office.Interop.Excel.Application(version)
         AddHandler app.Quitted, Sub() System.Windows.Forms.Application.ExitThread()
         If files.Count = 0 Then app.Workbooks.Add()
         For Each f In files

@@ -1,6 +1,4 @@
 ' Stand-in for Excel 2003's Range, Areas and Interior: the members the add-in calls.
-Imports System.Globalization
-Imports System.Runtime.InteropServices
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

@@ -1,9 +1,6 @@
 ' Stand-in for the VSTO runtime and its loader: the types an add-in derives from or implements,
 ' and what Excel and the loader do to load the add-ins registered under
 ' HKCU\Software\Microsoft\Office\Excel\Addins\<name> (Manifest = the add-in DLL, LoadBehavior 3).
-Imports System.Reflection
-Imports Microsoft.Office.Interop.Excel
-Imports Microsoft.VisualStudio.Tools.Applications.Runtime
 
 Namespace Global.Microsoft.VisualStudio.Tools.Applications.Runtime
     Public Interface IStartup

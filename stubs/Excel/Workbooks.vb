@@ -1,7 +1,6 @@
 ' Stand-in for the Excel 2003 object model: Application, workbooks, worksheets and windows,
 ' with the members the add-in calls. Objects are MarshalByRefObject so that an add-in loaded
 ' into another AppDomain can work on them.
-Imports System.Reflection
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

@@ -1,7 +1,5 @@
 ' Stand-in for Excel 2003: the XML Spreadsheet 2003 form of a range (Range.Value with
 ' xlRangeValueXMLSpreadsheet) and of a workbook file.
-Imports System.Globalization
-Imports System.Xml
 
 Namespace Global.Microsoft.Office.Interop.Excel
 

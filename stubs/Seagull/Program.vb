@@ -3,9 +3,6 @@
 ' SEAGULL_GROUP, SEAGULL_MODE; a missing answer is a cancel and nothing is written.
 ' Verbs: install HOME | profile PROG HOME MODE | group PROG HOME | encrypt pki|pbe PROG HOME MODE
 '        | decrypt PROG MODE HOME
-Imports System.IO
-Imports System.Security.Cryptography
-Imports System.Xml
 
 Module Program
     Private Const Garravo As String = "http://garravo.co.jp/seagull"
