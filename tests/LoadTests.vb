@@ -12,14 +12,16 @@ Public Class LoadTests
         Assert.Equal({"鍵暗号", "パスワード暗号", "復号（参照）", "復号（復元）", "プロファイル", "グループ管理", "バージョン情報"}, captions)
     End Sub
 
-    <Fact>
-    Public Sub J1b_OtherExcelVersionRefusesAndUninstalls()
+    <Theory>
+    <InlineData("12.0", "このバージョンはExcel2007以上には対応していません。Excel2007対応版をインストールしてください")>
+    <InlineData("10.0", "B-CellCryptはExcel2003以上で使用可能です。そのためインストールを中止します")>
+    Public Sub J1b_OtherExcelVersionRefusesAndUninstalls(ByVal version As String, ByVal message As String)
         Try
             Using rec As New MsgRecorder()
-                Dim excel12 As New Excel.Application("12.0")
-                Assert.Equal({"このバージョンはExcel2007以上には対応していません。Excel2007対応版をインストールしてください"}, rec.Messages)
-                Assert.Null(MenuPopup(excel12))
-                excel12.Quit()
+                Dim other As New Excel.Application(version)
+                Assert.Equal({message}, rec.Messages)
+                Assert.Null(MenuPopup(other))
+                other.Quit()
             End Using
             Using k = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(AddInKey)
                 Assert.Equal(2, CInt(k.GetValue("LoadBehavior")))
