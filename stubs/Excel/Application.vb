@@ -110,12 +110,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Set
         End Property
 
-        ''' <summary>The window, while shown (Nothing otherwise).</summary>
-        Friend ReadOnly Property WindowForm() As ExcelWindow
-            Get
-                Return form
-            End Get
-        End Property
 
         ''' <summary>Shuts the add-ins down and closes the window.</summary>
         Public Sub Quit()

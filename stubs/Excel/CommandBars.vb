@@ -84,11 +84,6 @@ Namespace Global.Microsoft.Office.Core
                 Return List.Count
             End Get
         End Property
-        Default Public ReadOnly Property Item(ByVal Index As Object) As CommandBarControl
-            Get
-                Return List(CInt(Index) - 1)
-            End Get
-        End Property
         Public Function Add(Optional ByVal Type As Object = Nothing, Optional ByVal Id As Object = Nothing, _
                             Optional ByVal Parameter As Object = Nothing, Optional ByVal Before As Object = Nothing, _
                             Optional ByVal Temporary As Object = Nothing) As CommandBarControl

@@ -47,11 +47,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return CInt(Math.Min(Integer.MaxValue, AreaList.Sum(Function(a) a.CellCount)))
-            End Get
-        End Property
 
         ''' <summary>What typing the value into a cell gives: "=…" a formula, numeric text a number.</summary>
         Private Shared Sub Enter(ByVal cell As CellData, ByVal value As Object)

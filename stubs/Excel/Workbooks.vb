@@ -58,24 +58,12 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
     Public Class Workbooks
         Inherits ExcelObject
-        Implements IEnumerable
         Private ReadOnly app As Application
         Friend ReadOnly List As New List(Of Workbook)
         Private counter As Integer
         Friend Sub New(ByVal owner As Application)
             app = owner
         End Sub
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(ByVal Index As Object) As Workbook
-            Get
-                If TypeOf Index Is String Then Return List.Find(Function(w) String.Equals(w.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                Return List(CInt(Index) - 1)
-            End Get
-        End Property
         ''' <summary>A new workbook: one sheet, or the sheets of the template file.</summary>
         Public Function Add(Optional ByVal Template As Object = Nothing) As Workbook
             counter += 1
@@ -104,9 +92,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             If previous IsNot Nothing AndAlso previous IsNot wb Then app.RaiseWorkbookDeactivate(previous)
             app.Changed()
         End Sub
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return List.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class Workbook
@@ -158,7 +143,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Loop
             Return "Sheet" & n
         End Function
-        Public Sub Activate()
+        Friend Sub Activate()
             app.WorkbookList.Activate(Me)
         End Sub
         ''' <summary>Raises WorkbookBeforeSave; not cancelled, writes the file.</summary>
@@ -261,11 +246,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 Return Book.Application
             End Get
         End Property
-        Public ReadOnly Property Parent() As Object
-            Get
-                Return Book
-            End Get
-        End Property
         Public Function Range(ByVal Cell1 As Object, Optional ByVal Cell2 As Object = Nothing) As Range
             If TypeOf Cell1 Is Range Then Return DirectCast(Cell1, Range)
             Dim areas As New List(Of Rect)
@@ -293,9 +273,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Sub
         Public Sub Protect(Optional ByVal Password As Object = Nothing)
             ProtectContents = True
-        End Sub
-        Public Sub Unprotect(Optional ByVal Password As Object = Nothing)
-            ProtectContents = False
         End Sub
         ''' <summary>Refused for the only sheet of a workbook.</summary>
         Public Sub Delete()
