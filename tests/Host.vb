@@ -1,7 +1,7 @@
 ' Test helpers: the stand-in Excel loading the add-in from the registry as the start command does,
 ' a SEAGULL_HOME of the tests' own, menu clicks, and a recorder that reads and closes MsgBox dialogs.
 
-''' <summary>One Excel for all tests (the add-in's Globals are write-once per AppDomain).</summary>
+''' <summary>One Excel for all tests (the add-in's Globals.ThisAddIn is write-once).</summary>
 Public Class ExcelFixture
     Implements IDisposable
     Public ReadOnly App As Excel.Application

@@ -1,6 +1,5 @@
 ' Stand-in for the Excel 2003 object model: Application, workbooks, worksheets and windows,
-' with the members the add-in calls. Objects are MarshalByRefObject so that an add-in loaded
-' into another AppDomain can work on them.
+' with the members the add-in calls.
 
 Namespace Global.Microsoft.Office.Interop.Excel
 
@@ -28,12 +27,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
         xlExclusive = 3
     End Enum
 
-    ''' <summary>Base of every object: lives as long as the process (no remoting lease).</summary>
+    ''' <summary>Base of every object (MarshalByRefObject, as DESIGN.md asks of the object model).</summary>
     Public MustInherit Class ExcelObject
         Inherits MarshalByRefObject
-        Public Overrides Function InitializeLifetimeService() As Object
-            Return Nothing
-        End Function
         Friend Shared Function Given(ByVal arg As Object) As Boolean
             Return arg IsNot Nothing AndAlso Not TypeOf arg Is Missing
         End Function
