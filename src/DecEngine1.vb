@@ -241,7 +241,7 @@ iirend:
                 ' here and stops the remaining units.
                 addStr = addNode.InnerText
                 fmlStr = fmlNode.InnerText
-                If tateOffset > 0 Or yokoOffset > 0 Then
+                If tateOffset <> 0 Or yokoOffset <> 0 Then
                     rangeAdr = targetSheet.Range(addStr).Offset(tateOffset, yokoOffset)
                     fmlStr = offsetFormula(fmlStr, oran, tran)
                 Else

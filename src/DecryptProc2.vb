@@ -177,6 +177,8 @@ Public Class DecryptProc2
             '作業用ディレクトリを調べる（後処理後）
             cleanUpWorkDir(seagull_home)
         Catch ex As Exception
+            Globals.ThisAddIn.Application.DisplayAlerts = True
+            Globals.ThisAddIn.Application.ScreenUpdating = True
             MsgBox("復号処理でエラーが発生しました==>" & ex.Message)
         End Try
     End Sub

@@ -66,5 +66,29 @@ Public Class DecryptTests
         Assert.Equal("*", ws.Range("B2").Value)
         ws.Protect()
         Assert.Equal({"シートが保護されています。保護を解除してください。"}, Click(app, "復号（復元）"))
+        ' A cell encrypted twice is named by two data sheets, which ends the write-back.
+        ws = NewSheet(app)
+        ws.Range("B2").Value = "10"
+        ws.Range("B2").Select()
+        SetAnswers(user:="alice")
+        Click(app, "鍵暗号")
+        Click(app, "鍵暗号")
+        Assert.StartsWith("復号処理でエラーが発生しました", Click(app, "復号（復元）").Single())
+        Assert.True(app.ScreenUpdating)
+        Assert.True(app.DisplayAlerts)
+    End Sub
+
+    <Fact>
+    Public Sub RestoreAfterTheAreaMovedUpAndLeftWritesItsFormulasThere()
+        Dim ws As Excel.Worksheet = NewSheet(app)
+        ws.Range("D4").Value = 5
+        ws.Range("D5").Value = "=B2*2"
+        ws.Range("D4:D5").Select()
+        Assert.Empty(Click(app, "鍵暗号"))
+        ws.Range("D4:D5").Cut(ws.Range("C3"))
+        Assert.Empty(Click(app, "復号（復元）"))
+        Assert.Equal(5.0, ws.Range("C3").Value)
+        Assert.Equal("=A1*2", ws.Range("C4").Formula)
+        Assert.Equal("", ws.Range("D5").Formula)
     End Sub
 End Class
