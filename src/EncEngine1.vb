@@ -130,7 +130,7 @@ Public Class EncEngine1
                 Dim linkaddress As String = "D" & rcnt.ToString
                 ' The address is absolute and the sheet name is quoted, so names with spaces work.
                 ' Example: ='Sheet 1'!$B$3.
-                Dim linkformula As String = "=" & "'" & ssht_name & "'" & "!" & depAddress
+                Dim linkformula As String = "=" & "'" & ssht_name & "'" & "!" & wdeprange.Cells(1, 1).Address
                 Dim linkrange As Excel.Range = saveSheet.Range(linkaddress)
                 linkrange.Formula = linkformula
                 rcnt += 1
@@ -223,8 +223,8 @@ Public Class EncEngine1
                     For Each ddmrng As Excel.Range In ddrng.Areas
                         Dim ddmrngaddr As String = ddmrng.Address
                         For Each sddrng As Excel.Range In ddmrng
-                            drnga = sddrng.Address
-                            If dcoll1.Contains(drnga) Then
+                            drnga = sddrng.MergeArea.Address
+                            If dcoll1.Contains(drnga) AndAlso Not retcollg.Contains(drnga) Then
                                 Dim frm As String = sddrng.Formula
                                 Dim fmco As New AddressFormula(drnga, frm)
                                 retcollg.Add(fmco, drnga)
@@ -365,7 +365,7 @@ Public Class EncEngine1
             ' having formulas. An all-constant selection writes nothing.
             Dim fmlaf As Object = selrange.HasFormula
             fmlaflag = False
-            If fmlaf Is Nothing Then fmlaflag = True Else fmlaflag = fmlaf
+            If fmlaf Is Nothing OrElse IsDBNull(fmlaf) Then fmlaflag = True Else fmlaflag = fmlaf
             If fmlaflag Then makeFormulaInfo(selrange, fmFilePath)
         Catch ex As Exception
             Throw New Exception(ex.Message + ":makeFormulaFile", ex)

@@ -90,7 +90,7 @@ Public Class EncEngine2
         Try
 
             Dim cellAddress As String = selrange.Address
-            Dim checkflag As Boolean = selrange.MergeCells
+            Dim checkflag As Boolean = Not IsDBNull(selrange.MergeCells) AndAlso selrange.MergeCells
 
             Dim closureItemElement As XmlNode
             Dim closureIDElement As XmlNode
@@ -472,7 +472,7 @@ Public Class EncEngine2
                 Dim setstr As String
                 ' Quoting the sheet name keeps names that contain spaces or hyphens valid in the
                 ' link formula.
-                setstr = "='" & actwsname & "'!" & depaddr
+                setstr = "='" & actwsname & "'!" & wscRange.Address
                 pasterange.Formula = setstr
 
                 Dim prepastestr As String

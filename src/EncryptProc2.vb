@@ -165,11 +165,15 @@ Public Class EncryptProc2
                 ' copyFormulaInfo copies from it into every data sheet; it is deleted only after
                 ' that. The source sheet is activated again first because adding sheets can leave
                 ' a different sheet active.
-                Dim enInfo As EncDataInfo = createEncDataSheetMulti(activeSheet, seagull_home, targetSheet, selectMode, coll, freeSheet)
-                '暗号化時に作成した計算式シートを削除
-                Globals.ThisAddIn.Application.DisplayAlerts = False
-                freeSheet.Delete()
-                Globals.ThisAddIn.Application.DisplayAlerts = True
+                Dim enInfo As EncDataInfo
+                Try
+                    enInfo = createEncDataSheetMulti(activeSheet, seagull_home, targetSheet, selectMode, coll, freeSheet)
+                Finally
+                    '暗号化時に作成した計算式シートを削除
+                    Globals.ThisAddIn.Application.DisplayAlerts = False
+                    freeSheet.Delete()
+                    Globals.ThisAddIn.Application.DisplayAlerts = True
+                End Try
                 'sheetオブジェクトの再取得
                 Dim activeSheet2 As Excel.Worksheet
                 ' The sheet is looked up again by name after sheets have been added and deleted.

@@ -56,6 +56,39 @@ Public Class EncryptTests
         Assert.Equal("*", ws.Range("Z100").Value)
     End Sub
 
+    <Fact>
+    Public Sub MergedDependentIsLinkedByItsTopLeftCell()
+        Dim ws As Excel.Worksheet = NewSheet(app)
+        ws.Range("B2").Value = 10
+        ws.Range("D5").Value(Excel.XlRangeValueDataType.xlRangeValueXMLSpreadsheet) = _
+            "<Workbook xmlns=""urn:schemas-microsoft-com:office:spreadsheet"" xmlns:ss=""urn:schemas-microsoft-com:office:spreadsheet"">" & _
+            "<Worksheet ss:Name=""x""><Table><Row><Cell ss:MergeAcross=""1"" ss:Formula=""=R[-3]C[-2]*2""/></Row></Table></Worksheet></Workbook>"
+        ws.Range("B2").Select()
+        Assert.Empty(Click(app, "鍵暗号"))
+        Dim data As Excel.Worksheet = DirectCast(app.Worksheets(app.Worksheets.Count), Excel.Worksheet)
+        Assert.Equal("='Sheet1'!$D$5", data.Range("D2").Formula)
+        Assert.Equal("$D$5:$E$5", ws.Range("D5").MergeArea.Address)
+        Assert.Empty(Click(app, "復号（復元）"))
+        Assert.Equal("=B2*2", ws.Range("D5").Formula)
+        Assert.Equal("", ws.Range("E5").Formula)
+    End Sub
+
+    <Fact>
+    Public Sub BrokenToolOutputLeavesNoHelperSheet()
+        Dim ws As Excel.Worksheet = J2Sheet(app)
+        Dim prog As String = IO.Path.Combine(home, "brokenprog")
+        Dim tool As String = IO.Path.Combine(prog, "bin/jencryptormate.bat")
+        IO.Directory.CreateDirectory(IO.Path.Combine(prog, "bin"))
+        IO.File.WriteAllText(IO.Path.Combine(prog, "bin/jdecryptormate.bat"), "")
+        IO.File.WriteAllText(tool, "#!/bin/sh" & vbLf & "echo '<x/>' > ""$(dirname ""$0"")/../../tube/EncData_1.xml""" & vbLf)
+        Process.Start("chmod", "+x " & tool).WaitForExit()
+        WithSeagullSetting("SEAGULL_PROG_1_0", prog, Sub() Assert.Equal("暗号データ作成でエラーが発生しました", Click(app, "鍵暗号").First()))
+        For Each s As Excel.Worksheet In app.Worksheets
+            Assert.NotEqual("FormuraCell", s.Range("D1").Value)
+        Next
+        Assert.Equal("10", CStr(ws.Range("B2").Value))
+    End Sub
+
     ''' <summary>Each refusal shows the code's own message and leaves the workbook as it was.</summary>
     Private Sub AssertRefused(ByVal ws As Excel.Worksheet, ByVal caption As String, ByVal message As String)
         Dim sheets As Integer = app.Worksheets.Count
