@@ -16,6 +16,7 @@ Module Module1
         End If
         Dim sh As String
         sh = CStr(rk.GetValue("SEAGULL_HOME"))
+        rk.Close()
         Return sh
     End Function
 
@@ -143,13 +144,14 @@ Module Module1
                 preString = fmlStr.Substring(optPos, pos0)
                 pos1 = preString.IndexOf(findStr)
                 If (pos1 <> -1) Then
-                    Return pos1
+                    Return optPos + pos1
                 End If
                 optPos = pos2 + 1
             Next offset
             If (optPos < fmlStr.Length) Then
                 preString = fmlStr.Substring(optPos)
                 pos0 = preString.IndexOf(findStr)
+                If (pos0 <> -1) Then pos0 = optPos + pos0
                 Return pos0
             End If
             Return -1

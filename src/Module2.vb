@@ -14,6 +14,7 @@ Module Module2
             Return ""
         End If
         sp = CStr(rk.GetValue("SEAGULL_PROG_1_0"))
+        rk.Close()
         Return sp
     End Function
 

@@ -26,7 +26,7 @@ Public Class PsGpManProc
             prog = prog + "\"
         End If
         fnoparam = prog
-        param = """" & prog & """ """ & home
+        param = """" & prog & """ """ & home & """"
         command = """" & prog & "bin\jpsgpmanager.bat"" " + param
 
         ' With Wait set to True, this call blocks until the batch process exits.

@@ -183,7 +183,7 @@ Public NotInheritable Class ThisAddIn
         Dim ver As String = Application.Version
         ' Application.Version is a string such as "11.0", which becomes 11.0 and then 11. Only 11
         ' builds the menu. 10 and below, or 12 and above, unload the add-in instead.
-        Dim dblVer As Double = Double.Parse(ver)
+        Dim dblVer As Double = Double.Parse(ver, Globalization.CultureInfo.InvariantCulture)
         Dim intVer As Integer = CInt(dblVer)
         If intVer <= 10 Then
             MsgBox("B-CellCryptはExcel2003以上で使用可能です。そのためインストールを中止します")
@@ -232,6 +232,7 @@ Public NotInheritable Class ThisAddIn
                 'メニュー定義
                 objMenuItem = CType(objCmdbar.Controls.Add(Microsoft.Office.Core.MsoControlType.msoControlPopup, , , , True), Microsoft.Office.Core.CommandBarPopup)
                 objMenuItem.Caption = cmdName
+                objMenuItem.Tag = menuTagTop
 
                 'タブを定義
                 '鍵暗号
@@ -629,6 +630,10 @@ Public NotInheritable Class ThisAddIn
             Application.OnKey("^X")
             Application.OnKey("^o")
             Application.OnKey("^O")
+            Application.OnKey("^s")
+            Application.OnKey("^S")
+            Application.OnKey("^p")
+            Application.OnKey("^P")
         Catch ex As Exception
         End Try
     End Sub
