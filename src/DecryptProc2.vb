@@ -19,7 +19,7 @@ Public Class DecryptProc2
             targetSheet = Globals.ThisAddIn.Application.ActiveSheet()
             Dim targetSheetName As String = targetSheet.Name
             Dim seagull_prog, seagull_home As String
-            Dim distributedCipherSheet As Collection
+            Dim encAdrColl As Collection
             Dim thereIsCipher As Boolean
             seagull_home = getSeagull_home()
             seagull_prog = getSeagull_prog()
@@ -57,7 +57,7 @@ Public Class DecryptProc2
 
             ' This must follow cleanUpWorkDir. The checks below count every *.xml in the folder,
             ' so files left from an earlier run would count as data.
-            distributedCipherSheet = createSheetDataActive(workdir, targetSheet)
+            encAdrColl = createSheetDataActive(workdir, targetSheet)
 
 
             '作業用ディレクトリを調べる（復号前）
@@ -81,7 +81,7 @@ Public Class DecryptProc2
             End If
 
             'Viewer処理
-            createViewApp(seagull_home, seagull_prog, targetSheet, distributedCipherSheet)
+            createViewApp(seagull_home, seagull_prog, targetSheet, encAdrColl)
 
             '作業用ディレクトリを調べる（Viewer.xls立ち上げ後）
             cleanUpWorkDir(seagull_home)
@@ -105,7 +105,7 @@ Public Class DecryptProc2
             Dim xlApp As Excel.Application = Globals.ThisAddIn.Application
             Dim targetSheetName As String = targetSheet.Name
             Dim seagull_prog, seagull_home As String
-            Dim distributedCipherSheet As Collection
+            Dim encAdrColl As Collection
             Dim thereIsCipher As Boolean
 
 
@@ -145,7 +145,7 @@ Public Class DecryptProc2
 
             '暗号化対象シートのセルデータを退避
             Dim workdir As String = cleanUpWorkDir(seagull_home)
-            distributedCipherSheet = createSheetDataActive(workdir, targetSheet)
+            encAdrColl = createSheetDataActive(workdir, targetSheet)
 
 
             Dim ret As Integer = 0
@@ -171,7 +171,7 @@ Public Class DecryptProc2
             xlApp.ScreenUpdating = False
             xlApp.DisplayAlerts = False
             ' True allows fully restored data sheets to be deleted afterwards.
-            replaceCipherValueSheetMulti(seagull_home, targetSheet, True, distributedCipherSheet)
+            replaceCipherValueSheetMulti(seagull_home, targetSheet, True, encAdrColl)
             xlApp.DisplayAlerts = True
             xlApp.ScreenUpdating = True
             '作業用ディレクトリを調べる（後処理後）
@@ -222,7 +222,7 @@ Public Class DecryptProc2
             Dim sheetNameStr As String
             Dim targetSheetName As String
             Dim formulastr As String
-            Dim store1 As String
+            Dim groupHeader As String
             Dim strAllStr As String
             Dim addressStr As String
             Dim workSheet As Excel.Worksheet
@@ -303,8 +303,8 @@ Public Class DecryptProc2
                         xmlDoc.Save(distFullname)
 
                         'グループ用データがある場合はそれも保存する
-                        store1 = CStr(curSheet.Range("F1").Value)
-                        If (store1 IsNot Nothing) AndAlso (String.Compare(store1, "PersonalGroup") = 0) Then
+                        groupHeader = CStr(curSheet.Range("F1").Value)
+                        If (groupHeader IsNot Nothing) AndAlso (String.Compare(groupHeader, "PersonalGroup") = 0) Then
                             strAllStr = curSheet.Range("F:F").Value(Excel.XlRangeValueDataType.xlRangeValueXMLSpreadsheet)
                             distFullname = saveDir & "\" & distFname & encSheetCount & "_" & cellstr & ".xml"
                             ' This reuses xmlDoc; the next matching sheet reloads it from its own
@@ -715,25 +715,25 @@ Public Class DecryptProc2
                 ' The locate cell holds a formula such as "=Sheet1!C3", whose sheet and cell
                 ' decide where the data goes.
                 locateCellName = CType(vbEncDatas.Formula, String)
-                Dim targetCellOfEncrypt As String
-                targetCellOfEncrypt = extractSheetName(locateCellName)
+                Dim targetSheetNameOfEncrypt As String
+                targetSheetNameOfEncrypt = extractSheetName(locateCellName)
                 targetCellName = extractCellName(locateCellName)
 
                 '参照先が失われている場合は処理しない
                 If String.Compare(targetCellName, "#REF!") = 0 Then Continue For
                 '対象セルに登録されているシート名が処理対象シートと一致した場合のみ、その暗号化データを使用して復号
-                If String.Compare(targetSheetName, targetCellOfEncrypt) <> 0 Then
+                If String.Compare(targetSheetName, targetSheetNameOfEncrypt) <> 0 Then
                     Continue For
                 End If
 
-                Dim carrierNode As System.Xml.XmlNode
+                Dim workbookNode As System.Xml.XmlNode
 
-                carrierNode = xmlDoc.SelectSingleNode("/sgl:seagullMultiProcess/sgl:seagullProcess/sgl:sheetData/sgl:encryptTarget/ss:Workbook", nsmgr)
+                workbookNode = xmlDoc.SelectSingleNode("/sgl:seagullMultiProcess/sgl:seagullProcess/sgl:sheetData/sgl:encryptTarget/ss:Workbook", nsmgr)
 
-                If carrierNode IsNot Nothing Then
+                If workbookNode IsNot Nothing Then
 
                     xmlDoc2 = New System.Xml.XmlDocument
-                    xmlDoc2.LoadXml(carrierNode.OuterXml)
+                    xmlDoc2.LoadXml(workbookNode.OuterXml)
                     Dim xmlDeclaration As System.Xml.XmlNode
                     ' Adds an XML declaration so the string is a complete document for
                     ' Range.Value(xlRangeValueXMLSpreadsheet).

@@ -115,7 +115,7 @@ Public Class EncEngine1
                 ' in its references.
                 deprange1.Cut(srange)
                 Dim tsrange As Excel.Range = saveSheet.Range(caddr)
-                Dim tormula As String = tsrange.Formula
+                Dim cutFormula As String = tsrange.Formula
                 ' The whole merged block is moved back, so a merged dependent regains its original
                 ' shape on the active sheet.
                 Dim dsrange As Excel.Range = tsrange.MergeArea
@@ -125,7 +125,7 @@ Public Class EncEngine1
                 ' empty, which is why the formula is written into E again on the next line.
                 dsrange.Cut(wdeprange)
                 Dim xsrange As Excel.Range = saveSheet.Range(caddr)
-                xsrange.Formula = tormula
+                xsrange.Formula = cutFormula
                 '参照式用セルの作成
                 Dim linkaddress As String = "D" & rcnt.ToString
                 ' The address is absolute and the sheet name is quoted, so names with spaces work.

@@ -44,9 +44,9 @@ Public Class EncEngine2
     ''' <remarks></remarks>
     Public Sub makeFormulaMulti(ByRef selrange As Range, ByVal fmFilePath As String)
         Dim oDoc As XmlDocument
-        Dim closureListElement As XmlElement
-        Dim closureInstruction As XmlProcessingInstruction
-        Dim closureNode As XmlNode
+        Dim formulaListElement As XmlElement
+        Dim declaration As XmlProcessingInstruction
+        Dim declarationNode As XmlNode
         Dim baseElement As XmlElement
         Dim confstr As String
 
@@ -57,21 +57,21 @@ Public Class EncEngine2
             'encodingの指定
             confstr = "version='1.0'"
             'encodingの指定をxmlに挿入
-            closureInstruction = oDoc.CreateProcessingInstruction("xml", confstr)
+            declaration = oDoc.CreateProcessingInstruction("xml", confstr)
             ' On the new document Item(0) is Nothing, and InsertBefore with a Nothing reference
             ' node appends, so the declaration becomes the first node.
-            closureNode = oDoc.InsertBefore(closureInstruction, oDoc.ChildNodes.Item(0))
+            declarationNode = oDoc.InsertBefore(declaration, oDoc.ChildNodes.Item(0))
             'ルート要素 
             baseElement = oDoc.CreateElement("sgl:formulaListMulti", "http://vendor.example/seagull")
             'rootで定義されているnodeの次に入る。
-            oDoc.InsertAfter(baseElement, closureNode)
+            oDoc.InsertAfter(baseElement, declarationNode)
             baseElement.SetAttribute("xmlns:sgl", "http://vendor.example/seagull")
 
             Dim aRange As Range
             For Each aRange In selrange.Areas
                 'ベースエレメントにセル範囲のXML elementのaddをはめて返す
-                closureListElement = makeFormulaInfoCore(oDoc, aRange)
-                baseElement.AppendChild(closureListElement)
+                formulaListElement = makeFormulaInfoCore(oDoc, aRange)
+                baseElement.AppendChild(formulaListElement)
             Next
 
             ' XMLドキュメントをfmFilePathに保存する
@@ -92,11 +92,11 @@ Public Class EncEngine2
             Dim cellAddress As String = selrange.Address
             Dim checkflag As Boolean = Not IsDBNull(selrange.MergeCells) AndAlso selrange.MergeCells
 
-            Dim closureItemElement As XmlNode
-            Dim closureIDElement As XmlNode
-            Dim closureListElement As XmlElement
+            Dim formulaUnitElement As XmlNode
+            Dim addressElement As XmlNode
+            Dim formulaListElement As XmlElement
 
-            closureListElement = oDoc.CreateElement("sgl:formulaList", "http://vendor.example/seagull")
+            formulaListElement = oDoc.CreateElement("sgl:formulaList", "http://vendor.example/seagull")
 
             Dim odom As New System.Xml.XmlDocument()
             'Workbookの部分（Worksheet以下）をXMLDocumentに追加する。
@@ -111,7 +111,7 @@ Public Class EncEngine2
             ' An empty list is still returned, so the caller appends one formulaList per area and
             ' the lists keep the order of the areas.
             If wkNode Is Nothing Then
-                Return closureListElement
+                Return formulaListElement
             End If
 
             Dim wkRowNodes As XmlNodeList
@@ -119,12 +119,12 @@ Public Class EncEngine2
             ' Worksheet element are returned.
             wkRowNodes = wkNode.SelectNodes("//ss:Row", nsmgr)
             If wkRowNodes Is Nothing Then
-                Return closureListElement
+                Return formulaListElement
             End If
 
             Dim rowcount As Integer = wkRowNodes.Count
             If rowcount = 0 Then
-                Return closureListElement
+                Return formulaListElement
             End If
 
             Dim i As Integer
@@ -146,7 +146,7 @@ Public Class EncEngine2
             Dim isFmlCell As Boolean    '数式がはいっているセルかどうか。
             Dim isPrecedent As Boolean
 
-            Dim cxf As Integer '三種のインデックスの番号 cellindex=column number  rowindex=y軸のindex
+            Dim xmlIndex As Integer '三種のインデックスの番号 cellindex=column number  rowindex=y軸のindex
             Dim fmnum As Integer
             Dim adinfo As RangeAddressInfo
             Dim shiftnum As Integer
@@ -161,14 +161,14 @@ Public Class EncEngine2
             For i = 0 To rowcount - 1
                 wkNode = wkRowNodes.Item(i)
                 'Rowノードの場合はIndex属性を探し、あればrowindexに設定する
-                cxf = getAttributeIndex(wkNode, nsmgr)
+                xmlIndex = getAttributeIndex(wkNode, nsmgr)
                 ' Index is 1-based and is absent when a row directly follows the previous one, and
                 ' getAttributeIndex returns 0 in that case. Rows without Index number 1, 2, 3; a
                 ' row with Index = 5 is followed by an unindexed row numbered 6.
-                If cxf = 0 Then
+                If xmlIndex = 0 Then
                     rowindex = rowindex + 1
                 Else
-                    rowindex = cxf
+                    rowindex = xmlIndex
                 End If
                 '各セルNodeのベースセルNodeをRowノードから探し出す。
                 wkCellNodes = wkNode.SelectNodes("ss:Cell", nsmgr)
@@ -191,15 +191,15 @@ Public Class EncEngine2
                     wkCellNode = wkCellNodes.Item(j)
                     'cellNodeの場合はIndex属性があればcellindexに設定する
                     'MergeAcross属性を探しあればmergeAcrossに設定する。
-                    cxf = getAttributeIndex(wkCellNode, nsmgr)
-                    If cxf = 0 Then
+                    xmlIndex = getAttributeIndex(wkCellNode, nsmgr)
+                    If xmlIndex = 0 Then
                         ' An unindexed cell follows the previous cell plus that cell's merged
                         ' span. A cell at column 2 with MergeAcross = 2 covers columns 2 to 4, so
                         ' the next cell without Index is column 5. mergeAcross is read after this
                         ' line, so at this point it still holds the previous cell's span.
                         cellindex = cellindex + mergeAcross + 1
                     Else
-                        cellindex = cxf
+                        cellindex = xmlIndex
                     End If
                     mergeAcross = getAttributeMergeAcross(wkCellNode, nsmgr)
 
@@ -224,22 +224,22 @@ Public Class EncEngine2
                             End If
                             outFormula = wkdeprange.Formula
 
-                            closureItemElement = oDoc.CreateElement("sgl:formulaUnit", "http://vendor.example/seagull")
-                            closureIDElement = oDoc.CreateElement("sgl:address", "http://vendor.example/seagull")
-                            closureIDElement.InnerText = wkdeprange.Address
-                            Dim closureFmlElement As XmlNode
-                            closureFmlElement = oDoc.CreateElement("sgl:formula", "http://vendor.example/seagull")
-                            closureFmlElement.InnerText = outFormula
-                            closureItemElement.AppendChild(closureIDElement)
-                            closureItemElement.AppendChild(closureFmlElement)
-                            closureListElement.AppendChild(closureItemElement)
+                            formulaUnitElement = oDoc.CreateElement("sgl:formulaUnit", "http://vendor.example/seagull")
+                            addressElement = oDoc.CreateElement("sgl:address", "http://vendor.example/seagull")
+                            addressElement.InnerText = wkdeprange.Address
+                            Dim formulaElement As XmlNode
+                            formulaElement = oDoc.CreateElement("sgl:formula", "http://vendor.example/seagull")
+                            formulaElement.InnerText = outFormula
+                            formulaUnitElement.AppendChild(addressElement)
+                            formulaUnitElement.AppendChild(formulaElement)
+                            formulaListElement.AppendChild(formulaUnitElement)
                             fmnum = fmnum + 1
                         End If
                     End If
                 Next
 
             Next
-            Return closureListElement
+            Return formulaListElement
 
         Catch ex As Exception
             Throw New Exception(ex.Message + ":makeFormulaInfoCore", ex)
@@ -258,22 +258,22 @@ Public Class EncEngine2
             ByRef node As XmlNode, ByRef nsmgr As XmlNamespaceManager) As Integer
         Try
 
-            Dim cxf As Integer
+            Dim attrValue As Integer
             Dim attnode As XmlNode
             Dim cellShiftInfo As CellShiftInfo
 
             cellShiftInfo = New CellShiftInfo()
-            cxf = 0
+            attrValue = 0
 
             ' A missing attribute gives 0, which is never a real 1-based index. A non-numeric
             ' value makes Integer.Parse throw, and the exception is rethrown with the method tag.
             attnode = node.SelectSingleNode("@" & "ss:Index", nsmgr)
 
             If Not attnode Is Nothing Then
-                cxf = Integer.Parse(attnode.Value)
+                attrValue = Integer.Parse(attnode.Value)
             End If
 
-            Return cxf
+            Return attrValue
 
         Catch ex As Exception
             Throw New Exception(ex.Message + ":getAttributeIndex", ex)
@@ -288,21 +288,21 @@ Public Class EncEngine2
             ByRef node As XmlNode, ByRef nsmgr As XmlNamespaceManager) As Integer
         Try
 
-            Dim cxf As Integer
+            Dim attrValue As Integer
             Dim attnode As XmlNode
             Dim cellShiftInfo As CellShiftInfo
 
             cellShiftInfo = New CellShiftInfo()
-            cxf = 0
+            attrValue = 0
 
             ' A missing attribute gives 0, meaning the cell spans only its own column.
             attnode = node.SelectSingleNode("@" & "ss:MergeAcross", nsmgr)
 
             If Not attnode Is Nothing Then
-                cxf = Integer.Parse(attnode.Value)
+                attrValue = Integer.Parse(attnode.Value)
             End If
 
-            Return cxf
+            Return attrValue
 
         Catch ex As Exception
             Throw New Exception(ex.Message + ":getAttributeIndex", ex)

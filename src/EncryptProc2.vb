@@ -159,7 +159,7 @@ Public Class EncryptProc2
                 '3)作成したシートにデータをロード
                 '4)シートのProtection
                 Globals.ThisAddIn.Application.ScreenUpdating = False
-                Dim freeSheet As Excel.Worksheet = makeOuterFormulaSheet(activeSheet, coll)
+                Dim formulaSheet As Excel.Worksheet = makeOuterFormulaSheet(activeSheet, coll)
                 activeSheet.Activate()
                 ' The helper formula sheet must exist before the data sheets are built, because
                 ' copyFormulaInfo copies from it into every data sheet; it is deleted only after
@@ -167,11 +167,11 @@ Public Class EncryptProc2
                 ' a different sheet active.
                 Dim enInfo As EncDataInfo
                 Try
-                    enInfo = createEncDataSheetMulti(activeSheet, seagull_home, targetSheet, selectMode, coll, freeSheet)
+                    enInfo = createEncDataSheetMulti(activeSheet, seagull_home, targetSheet, selectMode, coll, formulaSheet)
                 Finally
                     '暗号化時に作成した計算式シートを削除
                     Globals.ThisAddIn.Application.DisplayAlerts = False
-                    freeSheet.Delete()
+                    formulaSheet.Delete()
                     Globals.ThisAddIn.Application.DisplayAlerts = True
                 End Try
                 'sheetオブジェクトの再取得
@@ -211,15 +211,15 @@ Public Class EncryptProc2
         Dim dpnWs As Excel.Worksheet = Nothing
         Dim selWs As Excel.Worksheet = Nothing
         Try
-            Dim useHelper As New EncDecHepler1
+            Dim helper As New EncDecHepler1
             Dim encEngine As New EncEngine2
             Dim wcnt As Integer
             Dim cnt As Integer
             Dim address As String
             Dim selrg As Excel.Range
             Dim stnum As Integer
-            dpnWs = useHelper.addWorksheet()
-            selWs = useHelper.addWorksheet()
+            dpnWs = helper.addWorksheet()
+            selWs = helper.addWorksheet()
             If dpnWs Is Nothing OrElse selWs Is Nothing Then
                 Throw New System.Exception("作業用ワークシートの作成ができませんでした(EncryptProc2.makeOuterFormulaSheet)")
             End If
@@ -336,7 +336,7 @@ Public Class EncryptProc2
     End Function
     Private Sub makeSeagullProcessMulti(ByVal path As String, ByVal targetSheet As String, ByRef selrange As Excel.Range, ByVal selectMode As String, Optional ByVal xmlEncoding As String = Nothing)
         Dim xDoc As New XmlDocument
-        Dim coord As String
+        Dim locateCell As String
         Try
             Dim xPro As XmlProcessingInstruction
             Dim xRoot As XmlNode
@@ -364,9 +364,9 @@ Public Class EncryptProc2
             For Each trange In areas
                 ' locateCell numbering starts at B2 to line up with the B-column references on the
                 ' data sheet.
-                coord = "B" & CStr(i)
+                locateCell = "B" & CStr(i)
                 targetCell = trange.Address
-                targetElem = makeSeagullProcessCore(xDoc, coord, targetSheet, targetCell, selectMode)
+                targetElem = makeSeagullProcessCore(xDoc, locateCell, targetSheet, targetCell, selectMode)
                 rootElem.AppendChild(targetElem)
                 i = i + 1
             Next
@@ -510,8 +510,8 @@ Public Class EncryptProc2
     Private Function createEncDataSheetMulti(ByRef activesheet As Excel.Worksheet, ByVal seagull_home As String, _
                                        ByVal awname As String, ByVal selectMode As String, ByRef selrgColl As Collection, ByRef dependSheet As Excel.Worksheet) As EncDataInfo
         Try
-            Dim tName As String
-            Dim decryptInfoName As String
+            Dim decryptorInfo As String
+            Dim cryptInfo As String
             Dim targetstr As String
             Dim refAddress As String = ""
             Dim fName As String
@@ -534,7 +534,7 @@ Public Class EncryptProc2
             Dim rrange As Excel.Range
             Dim encDataRange As String
             Dim timebuf As Date
-            Dim delm As String
+            Dim encryptedTime As String
             Dim cnt As Integer
             Dim cnt2 As Integer
             Dim wcnt As Integer
@@ -567,11 +567,11 @@ Public Class EncryptProc2
                 ' Later files are assumed to carry the same header.
                 If headInfoFlag = False Then
                     rrange = wsh.Range("A2")
-                    decryptInfoName = rrange.Value()
+                    cryptInfo = rrange.Value()
                     rrange = wsh.Range("A3")
-                    tName = rrange.Value()
-                    getDecryptMode(decryptInfoName, dataInfo)
-                    getKeyDevice(tName, dataInfo)
+                    decryptorInfo = rrange.Value()
+                    getDecryptMode(cryptInfo, dataInfo)
+                    getKeyDevice(decryptorInfo, dataInfo)
                     If String.Compare(selectMode, "sheet") = 0 Then
                         ' In sheet mode the reference starts at A1. For example, "B2:Z100" becomes
                         ' "A1:Z100", and every area row below gets that same reference.
@@ -601,9 +601,9 @@ Public Class EncryptProc2
 
                 '処理日時の記録
                 timebuf = Now()
-                delm = makeDateString(timebuf)
+                encryptedTime = makeDateString(timebuf)
                 wsh.Range("C1").Value = "EncryptedTime"
-                wsh.Range("C2").Value = delm
+                wsh.Range("C2").Value = encryptedTime
                 '数式情報追加
                 encEngine1.copyFormulaInfo(dependSheet, wsh)
                 '配布リスト情報をコピー
@@ -636,7 +636,7 @@ Public Class EncryptProc2
             Dim xmldoc1 As New XmlDocument
             Dim targetCryptInfo As XmlNode
             Dim targetDecryptor As XmlNode
-            Dim phantomDoc As XmlDocument
+            Dim workbookDoc As XmlDocument
             Dim encTarget As XmlNode
             Dim xpros As XmlProcessingInstruction
             Dim xnode As XmlNode
@@ -663,29 +663,29 @@ Public Class EncryptProc2
             saveSheet.Range("A1").Value = "EncryptedData"
             saveSheet.Range("A2").Value = targetCryptInfo.OuterXml
             saveSheet.Range("A3").Value = targetDecryptor.OuterXml
-            Dim workbooks As XmlNodeList
-            workbooks = encTarget.SelectNodes("ss:Worksheet/ss:Table/ss:Row", nsmgr)
-            ncount = workbooks.Count
+            Dim rows As XmlNodeList
+            rows = encTarget.SelectNodes("ss:Worksheet/ss:Table/ss:Row", nsmgr)
+            ncount = rows.Count
             setCellCord = "A4"
             If ncount > 1 Then
                 '復号後のカラムを固定する
-                Dim coodStr As Integer
+                Dim lastRow As Integer
                 ' One cell per ss:Row, offset past the three header rows. For example, 5 rows give
                 ' A4:A8. With no rows, A4 is kept.
-                coodStr = ncount + 3
-                setCellCord = "A4:A" & CStr(coodStr)
+                lastRow = ncount + 3
+                setCellCord = "A4:A" & CStr(lastRow)
             ElseIf ncount = 1 Then
                 setCellCord = "A4"
             End If
-            phantomDoc = New XmlDocument
-            phantomDoc.LoadXml(encTarget.OuterXml)
+            workbookDoc = New XmlDocument
+            workbookDoc.LoadXml(encTarget.OuterXml)
             ' The workbook fragment is given an XML declaration naming Shift_JIS before Excel
             ' parses it as spreadsheet XML.
-            xpros = phantomDoc.CreateProcessingInstruction("xml", "version='1.0' encoding='Shift_JIS'")
-            xnode = phantomDoc.InsertBefore(xpros, phantomDoc.ChildNodes.Item(0))
-            saveSheet.Range(setCellCord).Value(Excel.XlRangeValueDataType.xlRangeValueXMLSpreadsheet) = phantomDoc.OuterXml
+            xpros = workbookDoc.CreateProcessingInstruction("xml", "version='1.0' encoding='Shift_JIS'")
+            xnode = workbookDoc.InsertBefore(xpros, workbookDoc.ChildNodes.Item(0))
+            saveSheet.Range(setCellCord).Value(Excel.XlRangeValueDataType.xlRangeValueXMLSpreadsheet) = workbookDoc.OuterXml
             xmldoc1 = Nothing
-            phantomDoc = Nothing
+            workbookDoc = Nothing
             Return setCellCord
         Catch oExcept As Exception
             Throw New System.Exception(oExcept.Message & "(loadEncryptXML)", oExcept)

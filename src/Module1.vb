@@ -163,16 +163,16 @@ Module Module1
     Public Function isIncludeRange(ByRef selrange As Excel.Range, ByRef tarrange As Excel.Range) As Boolean
         Try
             Dim app As Excel.Application = selrange.Application
-            Dim calCeng As Excel.Range
-            calCeng = app.Intersect(selrange, tarrange)
+            Dim intersection As Excel.Range
+            intersection = app.Intersect(selrange, tarrange)
             ' Intersect returns Nothing for disjoint ranges.
-            If (calCeng Is Nothing) Then
+            If (intersection Is Nothing) Then
                 Return False
             End If
-            Dim inp0, inp1 As String
-            inp0 = tarrange.Address(False, False, Excel.XlReferenceStyle.xlA1)
-            inp1 = calCeng.Address(False, False, Excel.XlReferenceStyle.xlA1)
-            Return inp0.Equals(inp1)
+            Dim tarAddress, interAddress As String
+            tarAddress = tarrange.Address(False, False, Excel.XlReferenceStyle.xlA1)
+            interAddress = intersection.Address(False, False, Excel.XlReferenceStyle.xlA1)
+            Return tarAddress.Equals(interAddress)
         Catch ex As Exception
             Throw New Exception(ex.Message & ":Module1.isIncludeRange", ex)
         End Try
