@@ -7,15 +7,12 @@ Public Class DecEngine1
 
         Try
             Dim rAddressStr As String
-            Dim isInsertRow As Boolean
-            Dim isInsertCol As Boolean
             Dim oRange As Excel.Range
             Dim tFormula As String
             Dim fmAdress As String
             Dim fmRange As Excel.Range
             Dim sFormula As String
             Dim encAdrStr As String
-            Dim isSetFml As Boolean
             Dim AddCount As Integer
             Dim targetSheetName As String
             Dim saveSheetName As String
@@ -178,8 +175,6 @@ iirend:
         Dim rangeAdr As Excel.Range
         Dim tateOffset As Integer
         Dim yokoOffset As Integer
-        Dim orgRange As Excel.Range
-        Dim trgRange As Excel.Range
         Dim oran As Excel.Range
         Dim tran As Excel.Range
 

@@ -212,10 +212,7 @@ Public Class DecryptProc2
         ' EncAddressInfo per exported sheet, keyed by data sheet name.
         Try
             Dim result As New Collection
-            Dim curIdx As Integer
-            Dim curFname As String
             Dim encFname As String
-            Dim encFullname As String
             Dim distFname As String
             Dim distFullname As String
             Dim cellstr As String
@@ -224,20 +221,13 @@ Public Class DecryptProc2
             Dim formulastr As String
             Dim groupHeader As String
             Dim strAllStr As String
-            Dim addressStr As String
-            Dim workSheet As Excel.Worksheet
 
             Dim encSheetName As String
             Dim encCells As Collection
-            Dim routestr As String
             Dim curInfo As EncAddressInfo
-            Dim targetCell As String
             Dim xmlDoc As System.Xml.XmlDocument
             Dim xmlEle As System.Xml.XmlNode
-            Dim founded As Boolean
 
-            Dim vbTargetRange As Excel.Range
-            Dim vbCells As Excel.Range
             Dim curTargetCell As String
 
 
@@ -248,7 +238,6 @@ Public Class DecryptProc2
 
             Dim sheets As Excel.Sheets
             Dim sheetCount, idx, sheetScaned, encSheetCount As Integer
-            Dim tmp As Object
             Dim curSheet As Worksheet
 
             sheets = Globals.ThisAddIn.Application.Worksheets
@@ -363,8 +352,6 @@ Public Class DecryptProc2
 
         Try
             Dim xmlDoc As New System.Xml.XmlDocument
-            Dim foundedDecrypt As Boolean
-            Dim curTargetCell As String
             Dim xmlElement As System.Xml.XmlNode
             xmlDoc.LoadXml(cryptinfostr)
             Dim namespaceManager As New Xml.XmlNamespaceManager(xmlDoc.NameTable)
@@ -462,7 +449,6 @@ Public Class DecryptProc2
         Try
             Dim viewerFname As String
             Dim xlApp As Excel.Application
-            Dim viewer As Object
             Dim res As String
             Dim xlVer As Integer
 
@@ -527,7 +513,6 @@ Public Class DecryptProc2
             Dim viewerTemplate As String
             Dim workbook As Excel.Workbook
             Dim viewerbook As Excel.Workbook
-            Dim newSheet As Object
             Dim sheetName As String
             Dim sheet As Excel.Worksheet
             Dim xlApp As Excel.Application
@@ -619,37 +604,24 @@ Public Class DecryptProc2
             Dim decFileCnt As Integer
             Dim decFiles() As String
             Dim idx As Integer
-            Dim result As Boolean
-            Dim encVal As String
-            Dim xlApp As Excel.Application
             Dim targetSheetName As String
             Dim decFname As String
             Dim decKey As String
-            Dim selRange As Excel.Range
-            Dim fullPath As String
             Dim linknames() As String
-            Dim cno As Integer
             Dim founded As Boolean
             Dim xmlDoc As System.Xml.XmlDocument
             Dim xmlEle As System.Xml.XmlNode
-            Dim targetEle As String
             Dim formulaEle As System.Xml.XmlNode
-            Dim repCellName As String
             Dim repedCells As Collection
             Dim replacedSheets As Collection
-            Dim repedCell As String
             Dim vbTargetRange As Excel.Range
             Dim repedCellstr As String
             Dim repTargetCellstr As String
-            Dim formulaListPath As String
             Dim targetSheets As Excel.Sheets
             Dim engine As DecEngine1
-            Dim curCellName As String
             Dim xmlDoc2 As System.Xml.XmlDocument
-            Dim vbCurCells As Excel.Range
             Dim sheetName As String
             Dim encRes As EncAddressInfo
-            Dim nsMgr2 As System.Xml.XmlNamespaceManager
             Dim locateCellName As String
             Dim targetCellName As String
             Dim vbEncDatas As Excel.Range
@@ -814,7 +786,6 @@ Public Class DecryptProc2
             Dim targetSheet As Excel.Worksheet
             Dim sheetCount, idx, idx2, maxIdx As Integer
             Dim founded As Boolean
-            Dim cmpName As String
             Dim curSheetName As String
             Dim curAddress As String
             Dim sheets As Excel.Sheets
@@ -893,15 +864,12 @@ Public Class DecryptProc2
             Dim gotEncCol As Boolean
             Dim addressStr As String
             Dim targetSheet As Excel.Worksheet
-            Dim sheetCount, idx, idx2, maxIdx As Integer
-            Dim founded As Boolean
+            Dim sheetCount, idx, idx2 As Integer
             Dim cmpName As String
             Dim curSheetName As String
-            Dim curAddress As String
             Dim sheets As Excel.Sheets
             Dim targetSheetName As String
             Dim del_sheets() As String
-            Dim targetCell As String
 
             sheets = Globals.ThisAddIn.Application.ActiveWorkbook.Worksheets
             sheetCount = sheets.Count

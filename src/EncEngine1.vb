@@ -182,7 +182,6 @@ Public Class EncEngine1
     Private Function makeDirectDependentsColl(ByRef selrange As Excel.Range, ByRef deplrange As Excel.Range) As Collection
         Dim retcollg As New Collection
         Try
-            Dim depreng As Excel.Range
             Dim deprngaddrg As String
             Dim deprnga As String
             Dim depmrngg As Excel.Range
@@ -261,7 +260,7 @@ Public Class EncEngine1
         Try
             Dim depaddr As String = deprange.Address
             Dim addressxmlco As AddressXml
-            Dim rangeaddress, selrangeaddress As String
+            Dim selrangeaddress As String
             Dim ansflag As Boolean
             ' One snapshot per dependent area that the selection does not cover. Entries have no
             ' key, so paste order follows area order.
@@ -288,7 +287,6 @@ Public Class EncEngine1
             Dim alldepaddress As String = alldeprange.Address
             Dim depaddress As String = deprange.Address
             Dim depformula As String
-            Dim deparea As Excel.Range
             Dim daddress As String
             ' Keyed by single-cell address. Removing the direct dependents' cells leaves only the
             ' indirect ones.
@@ -383,7 +381,6 @@ Public Class EncEngine1
             Dim root As System.Xml.XmlNode
             root = xdoc.InsertBefore(xpi, xdoc.ChildNodes.Item(0))
             Dim areaNode As System.Xml.XmlElement
-            Dim areaProfile As System.Xml.XmlNode
             'エリアの基本情報
             areaNode = xdoc.CreateElement("sgl:formulaList", "http://maker.example/seagull")
             xdoc.InsertAfter(areaNode, root)
@@ -405,18 +402,13 @@ Public Class EncEngine1
             Dim rowCount As Integer
             rowCount = rowNodeList.Count
             If rowCount = 0 Then Exit Sub
-            Dim cellIndex, tmpCellIndex, rowIndex, tmpRowIndex As Integer
-            Dim cellInfo As CellShiftInfo
-            Dim rowInfo As CellShiftInfo
+            Dim cellIndex, rowIndex As Integer
             Dim saveCellInfo As New Collection
             Dim saveRowInfo As New Collection
-            Dim saveCell As CellShiftInfo
             Dim rcnt As Integer
             Dim fmcnt As Integer
-            Dim wkmacross, wkmdown As Integer
-            Dim areaAddress, cellAddress, tmpAddress As String
-            Dim cellInfov, rowInfov As Object
-            Dim areatop1, areaa1 As Excel.Range
+            Dim tmpAddress As String
+            Dim cellInfov As Object
             rcnt = 0
             Dim rinfo As New RangeAddressInfo(selrange)
             fmcnt = 0

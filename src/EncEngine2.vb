@@ -489,8 +489,6 @@ Public Class EncEngine2
 
                 Dim beforePastestr As String
 
-                Dim pastestr As String
-
                 Dim wsprepastestr As String
 
                 Dim prcpasterange2 As Range

@@ -31,7 +31,6 @@ Module Module1
             Dim preString, targetString As String
             Dim pos, pos0, pos1, pos2 As Integer
             Dim optPos As Integer
-            Dim restString As String
             Dim newStr As String
             'コメントの開始位置と終了位置を取得
             Dim optStr As String
