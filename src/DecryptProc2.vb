@@ -332,7 +332,7 @@ Public Class DecryptProc2
         Dim formulastr As String
         idx = 2
         Do
-            searchCell = "B" & CStr(idx)
+            searchCell = "B" & idx
             encRange = encsheet.Range(searchCell)
             formulastr = encRange.Formula
             If formulastr Is Nothing Then Exit Do
@@ -657,7 +657,7 @@ Public Class DecryptProc2
             targetSheets = Globals.ThisAddIn.Application.ActiveWorkbook.Worksheets
             engine = New DecEngine1
 
-            For decFileScaned As Integer = LBound(decFiles) To CInt(UBound(decFiles))
+            For decFileScaned As Integer = LBound(decFiles) To UBound(decFiles)
                 decKey = decFiles(decFileScaned)
                 decFname = tempdir & "\" & decKey
                 xmlDoc.Load(decFname)
@@ -810,7 +810,7 @@ Public Class DecryptProc2
                     maxIdx = 2
                     Do While True
 
-                        curAddress = "B" & CStr(maxIdx)
+                        curAddress = "B" & maxIdx
                         addressStr = CType(targetSheet.Range(curAddress).Formula, String)
                         If addressStr Is Nothing Then Exit Do
                         If addressStr.Length = 0 Then Exit Do

@@ -364,7 +364,7 @@ Public Class EncryptProc2
             For Each trange In areas
                 ' locateCell numbering starts at B2 to line up with the B-column references on the
                 ' data sheet.
-                locateCell = "B" & CStr(i)
+                locateCell = "B" & i
                 targetCell = trange.Address
                 targetElem = makeSeagullProcessCore(xDoc, locateCell, targetSheet, targetCell, selectMode)
                 rootElem.AppendChild(targetElem)
@@ -594,7 +594,7 @@ Public Class EncryptProc2
                     If String.Compare(selectMode, "sheet") <> 0 Then
                         refAddress = selrg.Address
                     End If
-                    rngaddr = "B" & CStr(cnt2)
+                    rngaddr = "B" & cnt2
                     wsh.Range(rngaddr).Value = "='" & awname & "'!" & refAddress
                     cnt2 = cnt2 + 1
                 Next
@@ -673,7 +673,7 @@ Public Class EncryptProc2
                 ' One cell per ss:Row, offset past the three header rows. For example, 5 rows give
                 ' A4:A8. With no rows, A4 is kept.
                 lastRow = ncount + 3
-                setCellCord = "A4:A" & CStr(lastRow)
+                setCellCord = "A4:A" & lastRow
             ElseIf ncount = 1 Then
                 setCellCord = "A4"
             End If

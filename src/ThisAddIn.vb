@@ -426,7 +426,7 @@ Public NotInheritable Class ThisAddIn
                 app.DisplayFormulaBar = False
 
                 ' 切取りと貼付けのメニューを消す
-                Dim xlmCommandBars2 As Microsoft.Office.Core.CommandBar = CType(app.CommandBars("Cell"), Microsoft.Office.Core.CommandBar)
+                Dim xlmCommandBars2 As Microsoft.Office.Core.CommandBar = app.CommandBars("Cell")
                 Dim mb2Control As Microsoft.Office.Core.CommandBarControl
                 For Each mb2Control In xlmCommandBars2.Controls
                     If mb2Control.Id = 21 Then
@@ -466,8 +466,7 @@ Public NotInheritable Class ThisAddIn
             Dim mb As Microsoft.Office.Core.CommandBar
             Dim mbControl As Microsoft.Office.Core.CommandBarControl
 
-            mb = CType(Application.CommandBars("Worksheet Menu Bar"), _
-                Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Worksheet Menu Bar")
 
             For Each mbControl In mb.Controls
                 ' Built-in menus are matched by control Id rather than caption, so the test does
@@ -494,8 +493,7 @@ Public NotInheritable Class ThisAddIn
             Next
 
             ' 校閲リボンを無効にする
-            mb = CType(Application.CommandBars("Reviewing"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Reviewing")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 2188 Then
                     mbControl.Enabled = False '保護リボン   
@@ -505,8 +503,7 @@ Public NotInheritable Class ThisAddIn
             Next
 
             ' 切取り、貼り付けのメニューを無効にする
-            mb = CType(Application.CommandBars("Column"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Column")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 21 Then
                     mbControl.Enabled = False  ' 切取
@@ -514,8 +511,7 @@ Public NotInheritable Class ThisAddIn
                     mbControl.Enabled = False ' 貼付
                 End If
             Next
-            mb = CType(Application.CommandBars("Row"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Row")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 21 Then
                     mbControl.Enabled = False  ' 切取
@@ -523,8 +519,7 @@ Public NotInheritable Class ThisAddIn
                     mbControl.Enabled = False ' 貼付
                 End If
             Next
-            mb = CType(Application.CommandBars("XLM Cell"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("XLM Cell")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 21 Then
                     mbControl.Enabled = False  ' 切取
@@ -532,8 +527,7 @@ Public NotInheritable Class ThisAddIn
                     mbControl.Enabled = False ' 貼付
                 End If
             Next
-            mb = CType(Application.CommandBars("Button"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Button")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 21 Then
                     mbControl.Enabled = False  ' 切取
@@ -541,8 +535,7 @@ Public NotInheritable Class ThisAddIn
                     mbControl.Enabled = False ' 貼付
                 End If
             Next
-            mb = CType(Application.CommandBars("Formula Bar"), _
-               Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Formula Bar")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 21 Then
                     mbControl.Enabled = False  ' 切取
@@ -556,8 +549,7 @@ Public NotInheritable Class ThisAddIn
             Next
 
             '参照時にセキュリティプロファイル手動設定を不能にする
-            mb = CType(Application.CommandBars("Standard"), _
-                          Microsoft.Office.Core.CommandBar)
+            mb = Application.CommandBars("Standard")
             For Each mbControl In mb.Controls
                 If mbControl.Id = 23 Then
                     mbControl.Enabled = False '新規メニュー
