@@ -253,7 +253,6 @@ iirend:
     Private Function offsetFormula(ByVal formula As String, ByVal orgRange As Excel.Range, ByVal trgRange As Excel.Range) As String
 
         Dim orgFmlA1 As String
-        Dim fmlStr As String
         Dim xlApp As Excel.Application
 
         Try
@@ -263,8 +262,7 @@ iirend:
             ' "=A1" relative to B2 becomes "=R[-1]C[-1]", which becomes "=C3" relative to D4.
             ' xlRelative also makes $-absolute references relative, so they move too.
             orgFmlA1 = xlApp.ConvertFormula(formula, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceType.xlRelative, orgRange)
-            fmlStr = xlApp.ConvertFormula(orgFmlA1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceType.xlRelative, trgRange)
-            offsetFormula = fmlStr
+            offsetFormula = xlApp.ConvertFormula(orgFmlA1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceType.xlRelative, trgRange)
         Catch ex As Exception
             Throw New Exception(ex.Message & "(DecEngine1.offsetFormula)", ex)
         End Try
@@ -296,7 +294,6 @@ iirend:
 
             Dim relestr As String
             Dim strbuf As String
-            Dim ebuf As String
             Dim tstr As String
 
             ' Both the plain form and the quoted form "'name'!" of the sheet prefix are removed,
@@ -304,8 +301,7 @@ iirend:
             relestr = sheetname & "!"
             strbuf = replaceStrNoComment(formulaStr, relestr, "")
             tstr = "'" & sheetname & "'!"
-            ebuf = replaceStrNoComment(strbuf, tstr, "")
-            deleteSheetName = ebuf
+            deleteSheetName = replaceStrNoComment(strbuf, tstr, "")
 
 
         Catch ex As Exception

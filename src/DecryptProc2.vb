@@ -67,8 +67,6 @@ Public Class DecryptProc2
                 Exit Sub
             End If
 
-            Dim ret As Integer = 0
-            If ret = 1 Then Exit Sub
             execCommand(seagull_prog, "0", seagull_home)
 
             '作業用ディレクトリを調べる（復号後）
@@ -147,9 +145,6 @@ Public Class DecryptProc2
             Dim workdir As String = cleanUpWorkDir(seagull_home)
             encAdrColl = createSheetDataActive(workdir, targetSheet)
 
-
-            Dim ret As Integer = 0
-            If ret = 1 Then Exit Sub
 
             '作業用ディレクトリを調べる（復号前）
             thereIsCipher = isExistCipher(seagull_home)
@@ -1024,8 +1019,7 @@ Public Class DecryptProc2
                 If compRes2 = 0 Then
                     subidx1 = extractSubIndexstr(fname1)
                     subidx2 = extractSubIndexstr(fname2)
-                    Dim compRes3 As Integer = String.Compare(subidx1, subidx2)
-                    Return compRes3
+                    Return String.Compare(subidx1, subidx2)
                 Else
                     Return compRes2
 
@@ -1133,11 +1127,9 @@ Public Class DecryptProc2
         ' and the whole string comes back.
         Dim idxEx As Integer
         Dim tgtLen As Integer
-        Dim result As String
         idxEx = InStr(1, fstr, "!", CompareMethod.Text)
         tgtLen = Len(fstr) - idxEx
-        result = Right(fstr, tgtLen)
-        Return result
+        Return Right(fstr, tgtLen)
     End Function
     ''' <summary>
     ''' Replaces every literal "&amp;#10;" in selrange with a line feed, with alerts off while

@@ -320,13 +320,12 @@ Public Class EncEngine1
         Try
             Dim xapp As Excel.Application = Globals.ThisAddIn.Application
             Dim ffrom As String = "=" & fromRange.Address
-            Dim tmp1, tmp2, tmp3 As String
+            Dim tmp1, tmp2 As String
             Dim fromStartRange As Excel.Range = fromRange.Cells(1, 1)
             tmp1 = xapp.ConvertFormula(ffrom, Excel.XlReferenceStyle.xlA1, , Excel.XlReferenceType.xlRelative, fromStartRange)
             tmp2 = xapp.ConvertFormula(tmp1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceType.xlAbsolute, basePnt)
             ' Drops the leading "=" added before the conversion.
-            tmp3 = tmp2.Substring(1)
-            offsetRange = tmp3
+            offsetRange = tmp2.Substring(1)
         Catch ex As Exception
             Throw New Exception(ex.Message + ":EncEngine1.offsetRange", ex)
         End Try

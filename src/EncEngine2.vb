@@ -138,7 +138,6 @@ Public Class EncEngine2
             Dim rowindex As Integer
             Dim cellindex As Integer
             Dim mergeAcross As Integer
-            Dim insustr As String
 
             Dim outFormula As String
             Dim wkdeprange As Range
@@ -208,7 +207,7 @@ Public Class EncEngine2
                     ' cell.
                     wkdeprange = selrange.Cells(rowindex, cellindex)
 
-                    insustr = wkdeprange.Address   ''addressはRange.Cells()にすでにオフセットファンクションが動いて相対参照になっている。
+                    ''addressはRange.Cells()にすでにオフセットファンクションが動いて相対参照になっている。
 
                     hasFml = wkdeprange.HasFormula
 
@@ -366,7 +365,6 @@ Public Class EncEngine2
     ''' </summary>
     Private Function removeSheetFromFormula(ByVal fstr As String) As String
         Dim ofst As String
-        Dim nonsheetfml As String
 
         Dim nIndex As Integer = InStr(1, fstr, "!", CompareMethod.Text)  '一致する文字列が見つかった位置を返す
         If nIndex = 0 Then Return fstr
@@ -375,8 +373,7 @@ Public Class EncEngine2
         '文字列の"!"より後ろの文字列を返す
         ofst = Right(fstr, cutlen)
 
-        nonsheetfml = "=" + ofst
-        Return nonsheetfml
+        Return "=" + ofst
     End Function
 #End Region
 

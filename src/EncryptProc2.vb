@@ -20,7 +20,6 @@ Public Class EncryptProc2
             Dim rsPath As String
             Dim seagull_home As String = getSeagull_home()
             Dim seagull_prog As String = Module2.getSeagull_prog()
-            Dim encryptedFlag As Integer
             Dim pm As Integer
             Dim ExistEncryptorFlag As Boolean
             Dim retval As MsgBoxResult
@@ -138,10 +137,6 @@ Public Class EncryptProc2
                 '| JEnryptorMateコマンド実行          |
                 '| JEnryptorMate8にバージョンアップ   |
                 '+-----------------------------------+
-                encryptedFlag = 0
-                If encryptedFlag = 1 Then
-                    Exit Sub
-                End If
                 execJEncryptorMateBase(seagull_prog, encryptMate, rsPath)
                 '(個別ファイル生成）workbookファイル削除
                 deleteWorkbookFile(wbPath2)
@@ -752,15 +747,13 @@ Public Class EncryptProc2
             Dim targetcell As String
             Dim tpos As Integer
             Dim rcnt As Integer
-            Dim adstr As String
             tpos = InStr(orgRange, ":")
             If (tpos = 0) Then
                 Return orgRange
             End If
             rcnt = Len(orgRange) - tpos
             targetcell = Right(orgRange, rcnt)
-            adstr = "A1:" & targetcell
-            Return adstr
+            Return "A1:" & targetcell
         Catch oExcept As Exception
             Throw New System.Exception(oExcept.Message & "(changeStartCell)", oExcept)
         End Try
@@ -771,9 +764,7 @@ Public Class EncryptProc2
     Public Function makeDateString(ByRef timedata As Date) As String
         Try
             Dim rstr As String
-            Dim pfname As String
-            pfname = "yyyy"
-            rstr = DatePart(pfname, timedata)
+            rstr = DatePart("yyyy", timedata)
             rstr = rstr & FixZero(DatePart("m", timedata), 2)
             rstr = rstr & FixZero(DatePart("d", timedata), 2)
             rstr = rstr & FixZero(DatePart("h", timedata), 2)

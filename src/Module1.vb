@@ -43,9 +43,7 @@ Module Module1
             coll = makeCommentIndexs(fmlStr)
             ' With no complete quoted span, the whole formula is replaced in one pass.
             If (coll.Count = 0) Then
-                Dim ret As String ' 2008/12/21
-                ret = fmlStr.Replace(sheetnameFrom, optStr)
-                Return ret
+                Return fmlStr.Replace(sheetnameFrom, optStr) ' 2008/12/21
             End If
             'コメント部分を除いて置き換え
             optPos = 0
@@ -58,10 +56,7 @@ Module Module1
                 ' opening quote.
                 pos0 = pos1 - optPos
                 preString = fmlStr.Substring(optPos, pos0)
-                Dim rret As String ' 2008/12/21
-                rret = preString.Replace(sheetnameFrom, optStr)
-
-                newStr = newStr + rret '2008/12/21
+                newStr = newStr + preString.Replace(sheetnameFrom, optStr) '2008/12/21
                 pos = pos2 - pos1 + 1
                 ' The quoted span, including both quote characters, is copied unchanged.
                 targetString = fmlStr.Substring(pos1, pos)
@@ -71,10 +66,7 @@ Module Module1
             ' Text after the last closing quote is still outside quotes and must be replaced too.
             If (optPos < fmlStr.Length) Then
                 preString = fmlStr.Substring(optPos)
-                Dim ret As String ' 2008/12/21
-                ret = preString.Replace(sheetnameFrom, optStr)
-
-                newStr = newStr + ret
+                newStr = newStr + preString.Replace(sheetnameFrom, optStr) ' 2008/12/21
             End If
             Return newStr
 

@@ -257,12 +257,9 @@ Public Class RangeAddressInfo
 
     Public Function isIncludeSingleRange(ByVal singleRange As Excel.Range) As Boolean
         Try
-            Dim tadr As String = singleRange.Address(, , Excel.XlReferenceStyle.xlR1C1)
             Dim trngInfo As New RangeAddressInfo(singleRange)
             ' Only the top-left cell of the argument is tested.
-            Dim ret As Boolean = isIncludePoint(trngInfo.getRs, trngInfo.getCs)
-
-            Return ret
+            Return isIncludePoint(trngInfo.getRs, trngInfo.getCs)
         Catch ex As Exception
             Throw New Exception(ex.Message & ":isIncludeSingleRange", ex)
 
@@ -271,7 +268,6 @@ Public Class RangeAddressInfo
 
     Public Function isIncludeRange(ByVal singleRange As Excel.Range) As Boolean
         Try
-            Dim tadr As String = singleRange.Address(, , Excel.XlReferenceStyle.xlR1C1)
             Dim trngInfo As New RangeAddressInfo(singleRange)
             trngInfo.prepareRect()
             ' The argument lies inside only if both corners of its bounding rectangle do. A

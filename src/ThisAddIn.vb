@@ -358,8 +358,6 @@ Public NotInheritable Class ThisAddIn
     '
     '終了時に閲覧ファイルを削除する
     Private Sub Application_WorkbookBeforeClose(ByVal Wb As Excel.Workbook, ByRef Cancel As Boolean) Handles Application.WorkbookBeforeClose
-        Dim t As String = Wb.Name
-
         '閲覧のために開始したexcelは削除する
         If Not viewerApp Is Nothing Then
             ' This quits the separate viewer Excel instance whenever any workbook in this instance
